@@ -53,7 +53,7 @@ Public Class EstadosCompraDataSetTests
     End Function
 
     <Fact>
-    Public Sub J1_FillsTheTypedTable()
+    Public Sub FillsTheTypedTable()
         Dim ds As EstadosCompraDataSet = Llenar()
         Assert.Same(ds.Tables("EstadosCompra"), ds.EstadosCompra)
         Assert.Equal(11, ds.EstadosCompra.Columns.Count)
@@ -70,7 +70,7 @@ Public Class EstadosCompraDataSetTests
     End Sub
 
     <Fact>
-    Public Sub J1_TableRefusesDuplicateIdAndMissingNombre()
+    Public Sub TableRefusesDuplicateIdAndMissingNombre()
         Dim ds As EstadosCompraDataSet = Llenar()
         Dim repetida As Row = ds.EstadosCompra.NewEstadosCompraRow()
         repetida.Id = 1
@@ -83,7 +83,7 @@ Public Class EstadosCompraDataSetTests
     End Sub
 
     <Fact>
-    Public Sub J2_FindsAndRemovesById()
+    Public Sub FindsAndRemovesById()
         Dim ds As EstadosCompraDataSet = Llenar()
         Assert.Null(ds.EstadosCompra.FindById(99))
         Dim fila As Row = ds.EstadosCompra.FindById(2)
@@ -94,7 +94,7 @@ Public Class EstadosCompraDataSetTests
     End Sub
 
     <Fact>
-    Public Sub J3_OptionalFieldsAreNullableAndReadingNullNamesTheColumn()
+    Public Sub OptionalFieldsAreNullableAndReadingNullNamesTheColumn()
         Dim ds As EstadosCompraDataSet = Llenar()
         Dim llena As Row = ds.EstadosCompra.FindById(1)
         Dim vacia As Row = ds.EstadosCompra.FindById(2)
@@ -110,7 +110,7 @@ Public Class EstadosCompraDataSetTests
     End Sub
 
     <Fact>
-    Public Sub J4_RaisesTypedRowEvents()
+    Public Sub RaisesTypedRowEvents()
         Dim ds As New EstadosCompraDataSet()
         Dim vistos As New List(Of String)
         AddHandler ds.EstadosCompra.EstadosCompraRowChanging, Sub(s, e) vistos.Add($"Changing {e.Action} {e.Row.Id}")
@@ -125,7 +125,7 @@ Public Class EstadosCompraDataSetTests
     End Sub
 
     <Fact>
-    Public Sub J5_WriteXmlWithSchemaThenReadXmlKeepsTypedValues()
+    Public Sub WriteXmlWithSchemaThenReadXmlKeepsTypedValues()
         Dim flujo As New MemoryStream()
         Llenar().WriteXml(flujo, XmlWriteMode.WriteSchema)
         flujo.Position = 0
@@ -135,7 +135,7 @@ Public Class EstadosCompraDataSetTests
     End Sub
 
     <Fact>
-    Public Sub J5_TypedSchemaProvidersAddTheDataSetSchemaOnce()
+    Public Sub TypedSchemaProvidersAddTheDataSetSchemaOnce()
         Dim xs As New XmlSchemaSet()
         EstadosCompraDataSet.GetTypedDataSetSchema(xs)
         Dim esquema As XmlSchema = xs.Schemas(New EstadosCompraDataSet().Namespace).Cast(Of XmlSchema)().Single()
@@ -152,14 +152,14 @@ Public Class EstadosCompraDataSetTests
     <Theory>
     <InlineData(SchemaSerializationMode.IncludeSchema)>
     <InlineData(SchemaSerializationMode.ExcludeSchema)>
-    Public Sub J5_XmlSerializerRoundTripsTheDataSet(modo As SchemaSerializationMode)
+    Public Sub XmlSerializerRoundTripsTheDataSet(modo As SchemaSerializationMode)
         Dim ds As EstadosCompraDataSet = Llenar()
         ds.SchemaSerializationMode = modo
         AssertEstados(PorXmlSerializer(ds).EstadosCompra)
     End Sub
 
     <Fact>
-    Public Sub J5_XmlSerializerRoundTripsAStandaloneTable()
+    Public Sub XmlSerializerRoundTripsAStandaloneTable()
         Dim tabla As New EstadosCompraDataSet.EstadosCompraDataTable()
         Llenar(tabla)
         AssertEstados(PorXmlSerializer(tabla))
@@ -168,7 +168,7 @@ Public Class EstadosCompraDataSetTests
     <Theory>
     <InlineData(SchemaSerializationMode.IncludeSchema)>
     <InlineData(SchemaSerializationMode.ExcludeSchema)>
-    Public Sub J6_BinaryFormatterRoundTripsTheDataSet(modo As SchemaSerializationMode)
+    Public Sub BinaryFormatterRoundTripsTheDataSet(modo As SchemaSerializationMode)
         Dim ds As EstadosCompraDataSet = Llenar()
         ds.SchemaSerializationMode = modo
         Dim flujo As New MemoryStream()
@@ -182,7 +182,7 @@ Public Class EstadosCompraDataSetTests
     End Sub
 
     <Fact>
-    Public Sub J7_CloneCopyAndRemovingTheTable()
+    Public Sub CloneCopyAndRemovingTheTable()
         Dim ds As EstadosCompraDataSet = Llenar()
         Dim clon = Assert.IsType(Of EstadosCompraDataSet)(ds.Clone())
         Assert.NotNull(clon.EstadosCompra)
